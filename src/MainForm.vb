@@ -182,7 +182,9 @@ Public Class MainForm
 
     Private Sub cmdopen_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdopen.Click
         ' A random number is appended to the path so each open uses a different URL.
-        Process.Start("http://" & CurrentIP & ":" & Currentport & "/stream" & Trim(CStr(CInt(Rnd() * (1000000000)))))
+        ' Outside Windows the URL goes to the desktop's opener, xdg-open.
+        Dim url As String = "http://" & CurrentIP & ":" & Currentport & "/stream" & Trim(CStr(CInt(Rnd() * (1000000000))))
+        If Environment.OSVersion.Platform = PlatformID.Win32NT Then Process.Start(url) Else Process.Start("xdg-open", url)
     End Sub
 
     Private Sub CmdStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdStart.Click

@@ -55,7 +55,7 @@ Public Class Server
         Dim iStartPos As Integer = 0
         Dim sRequest As String
 
-        Dim dtmCurrTime As New System.DateTime(1910, 1, 1)
+        Dim OpenedFile As String = ""
 
         Dim ibufferread As Long = 9999999999999
 
@@ -148,11 +148,10 @@ Public Class Server
                 ' check for new file 
                 Dim tm As IO.FileInfo = New IO.FileInfo(SendFile)
 
-                ' Names are reused as countfiles cycles, so a newer creation time means a new file
-                ' under an old name. The 1910 start value makes the first file always open.
-                ' Reading restarts at byte 0.
-                If dtmCurrTime < tm.CreationTime Then
-                    dtmCurrTime = tm.CreationTime
+                ' SendFile takes a new name for each track, so the file is opened again only when
+                ' the name differs from the open one, and reading then starts at byte 0.
+                If OpenedFile <> SendFile Then
+                    OpenedFile = SendFile
 
                     If Not fl Is Nothing Then
                         fl.Flush()
@@ -391,8 +390,9 @@ Public Class Server
                             ' LAME reads PCM from standard input ("-") and writes 128 kbit/s MP3
                             ' to the current rotation file. The path is quoted in case it contains
                             ' spaces, and it must match the path clients build in
-                            ' HandleConnection.
-                            encCmd = "lame --silent --priority 1 -S -b 128 - """ & Application.StartupPath & "\tmp_streams\" & "" & countfiles.ToString() & "" & "_" & StreamName & """" & "" 'setings go here
+                            ' HandleConnection, so it takes the platform's directory separator.
+                            ' --priority is known only to Windows builds of LAME.
+                            encCmd = "lame --silent " & If(Environment.OSVersion.Platform = PlatformID.Win32NT, "--priority 1 ", "") & "-S -b 128 - """ & (Application.StartupPath & "\tmp_streams\" & "" & countfiles.ToString() & "" & "_" & StreamName).Replace("\"c, IO.Path.DirectorySeparatorChar) & """" & "" 'setings go here
 
                             ' DECODE gives a channel that is only read through BASS_ChannelGetData
                             ' and never played. PRESCAN scans the whole file first.
