@@ -1,10 +1,10 @@
-''' <summary>
-''' The jobs of the program, through MainForm, Server and Module1 as the program joins them. The
-''' window is shown so that its Load runs; data/ holds a stereo .ogg (440 Hz) and a mono .mp3 in
-''' the folder, and a stereo .mp3 (880 Hz) in its subfolder sub/.
-''' </summary>
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
+''' <summary>
+''' The jobs of the program, through MainForm, Server and Module1 as the program joins them. The
+''' window is shown so that its Load runs. data/ holds a stereo .ogg (440 Hz, 8 s) and a mono .mp3,
+''' and its subfolder sub/ a stereo .mp3 (880 Hz, 1.5 s).
+''' </summary>
 Public Class JobTests
     Implements IDisposable
 
