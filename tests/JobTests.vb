@@ -42,18 +42,24 @@ Public Class JobTests
 
     Private Function Listen(Optional ByVal request As String = "GET /stream1 HTTP/1.1") As TcpClient
         Dim client As New TcpClient("127.0.0.1", Port)
-        client.ReceiveTimeout = 30000
         Dim bytes() As Byte = Text.Encoding.ASCII.GetBytes(request & vbCrLf & vbCrLf)
         client.GetStream().Write(bytes, 0, bytes.Length)
         Return client
     End Function
 
+    ' ReceiveTimeout did not end a blocked read in Mono's test host, so a read has a bound of its own.
+    Private Shared Function Receive(ByVal client As TcpClient, ByVal buffer() As Byte) As Integer
+        Dim read As Task(Of Integer) = client.GetStream().ReadAsync(buffer, 0, buffer.Length)
+        Assert.True(read.Wait(30000), "Nothing came for 30 s")
+        Return read.Result
+    End Function
+
     Private Shared Function ReadHeaders(ByVal client As TcpClient) As String
         Dim headers As String = ""
+        Dim one(0) As Byte
         Do Until headers.EndsWith(vbCrLf & vbCrLf)
-            Dim b As Integer = client.GetStream().ReadByte()
-            Assert.NotEqual(-1, b)
-            headers &= ChrW(b)
+            Assert.Equal(1, Receive(client, one))
+            headers &= ChrW(one(0))
         Loop
         Return headers
     End Function
@@ -113,7 +119,7 @@ Public Class JobTests
             Dim first() As Byte = Nothing
             Dim second() As Byte = Nothing
             Do Until second IsNot Nothing AndAlso body.Length >= first.Length + second.Length
-                Dim count As Integer = client.GetStream().Read(buffer, 0, buffer.Length)
+                Dim count As Integer = Receive(client, buffer)
                 Assert.NotEqual(0, count)
                 body.Write(buffer, 0, count)
                 ' The third file is begun only after the listener has had all of the second.
@@ -138,7 +144,7 @@ Public Class JobTests
         StartOnLoopback()
         Using client As TcpClient = Listen("POST /stream1 HTTP/1.1")
             Dim buffer(99) As Byte
-            Assert.Equal(0, client.GetStream().Read(buffer, 0, buffer.Length))
+            Assert.Equal(0, Receive(client, buffer))
         End Using
     End Sub
 
