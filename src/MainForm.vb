@@ -101,6 +101,7 @@ Public Class MainForm
                 Return False
             End If
         Catch
+            If Not ss Is Nothing Then ss.Close()
             MsgBox("Could not start server. Check Port and IP")
             Return False
 

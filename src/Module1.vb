@@ -9,7 +9,8 @@ Module Module1
     Public TotalConnectionsMultiplier As Integer = 0
     Public StartPlayListPosition As Integer = 0
     ''' <summary>
-    ''' There are 5001 slots, indexes 0 to 5000, and unused slots keep NotConnected at 0.
+    ''' There are 5001 slots, indexes 0 to 5000. Load and StartServer set NotConnected to 1 in all of
+    ''' them, so unused slots count as closed.
     ''' </summary>
     Public ArrConnections(5000) As Connections
     ''' <summary>
@@ -29,11 +30,12 @@ Module Module1
     ''' <summary>
     ''' Returns the files matching each ";"-separated pattern in this folder, then those of the
     ''' subfolders, recursively. A file matching two patterns is listed twice. Folders named like
-    ''' "System Volume" are not descended into.
+    ''' "System Volume" are skipped with their files. Without a folder pattern, every subfolder is
+    ''' searched.
     ''' </summary>
     Public Function GetAllFiles(ByVal dirInfo As String, ByVal dirPattern As String, ByVal filePattern As String, Optional ByVal incdirs As Boolean = True, Optional ByVal doesleep As Boolean = False) As String()
         If LCase(dirPattern) Like "*ystem volume*" Then Return Nothing
-        If LCase(dirInfo) Like "*ystem volume*" Then incdirs = False
+        If LCase(dirInfo) Like "*ystem volume*" Then Return New String() {}
 
         Dim hasdirpat As Boolean = dirPattern Is Nothing = False
         Dim hasfilepat As Boolean = filePattern Is Nothing = False
@@ -58,10 +60,10 @@ Module Module1
             Next
         End If
 
-        For Each dirName As String In IO.Directory.GetDirectories(dirInfo, dirPattern)
+        For Each dirName As String In IO.Directory.GetDirectories(dirInfo, If(hasdirpat, dirPattern, "*.*"))
             If incdirs Then
                 If doesleep Then System.Threading.Thread.Sleep(10)
-                alFiles.AddRange(GetAllFiles(dirName, dirPattern, filePattern, True))
+                alFiles.AddRange(GetAllFiles(dirName, dirPattern, filePattern, True, doesleep))
             End If
         Next
 

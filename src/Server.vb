@@ -23,8 +23,8 @@ Public Class Server
     ''' <summary>
     ''' Returns True only for the connection whose entry sorts first. Entries compare as the text
     ''' "NotConnected-|-Multiplier-|-Number", so live entries (0) come before closed ones (1).
-    ''' Numbers compare digit by digit, so "10" sorts before "9". Unused slots keep all zeros and
-    ''' sort as live.
+    ''' Numbers compare digit by digit, so "10" sorts before "9". Load and StartServer mark unused
+    ''' slots closed (1).
     ''' </summary>
     Public Function CheckIsMaster(ByVal ConMulti As Integer, ByVal ConNum As Integer) As Boolean
         Dim strArr(UBound(ArrConnections)) As String
@@ -82,6 +82,8 @@ Public Class Server
             Exit Sub
         End If
 
+        ' One handler at a time claims a slot and, if it comes first, starts the encoder.
+        Threading.Monitor.Enter(ArrConnections)
         ' Slots run from 0 to 5000. Past the end, numbering restarts at 0 and the multiplier goes
         ' up, so multiplier plus number stay distinct until the multiplier wraps after 999999999.
         If TotalConnections > UBound(ArrConnections) Then
@@ -130,6 +132,7 @@ Public Class Server
             EncoderThread.Start()
             Threading.Thread.Sleep(250)
         End If
+        Threading.Monitor.Exit(ArrConnections)
 
         ' Files are named "<countfiles>_Stream.mp3" in tmp_streams, for example "3_Stream.mp3".
         SendFile = Application.StartupPath & "\tmp_streams\" & "" & countfiles.ToString() & "" & "_" & StreamName
@@ -180,7 +183,7 @@ Public Class Server
                     ' to the next-file branch.
                     bSendData = br.ReadBytes(8193)
                     If UBound(bSendData) >= 0 Then  'we read in at least 1 byte!
-                        lStartPos += UBound(bSendData)
+                        lStartPos += UBound(bSendData) + 1
 
                         ' Headers go out once, right before the first audio bytes. A failed header
                         ' send ends the connection.
@@ -276,7 +279,9 @@ Public Class Server
         System.Threading.Thread.Sleep(3000)
         ArrConnections(myLocalTotCon).NotConnected = 1
 
-        NumConnections -= 1
+        SyncLock ArrConnections
+            NumConnections -= 1
+        End SyncLock
     End Sub
 
     ''' <summary>
@@ -289,6 +294,7 @@ Public Class Server
             ' move on.
             If Bass.BASS_Encode_Start(EncStream, EncCmd, 0, 0, 0) = 0 Then
                 NewEncode = True
+                Try : Bass.BASS_StreamFree(EncStream) : Catch : End Try
                 Return False
             End If
         Catch
@@ -445,6 +451,7 @@ Public Class Server
 
                                     Exit While
                                 Else
+                                    Bass.BASS_StreamFree(Stream)
                                     NewEncode = True
                                     Exit While
                                 End If
@@ -487,7 +494,7 @@ Public Class Server
         ' Send to the browser.
         Try
             Dim bSendData() As Byte = Text.Encoding.ASCII.GetBytes(sBuffer)
-            SendToBrowser(bSendData)
+            If SendToBrowser(bSendData) < bSendData.Length Then Return False
         Catch
             Return False
         End Try

@@ -106,6 +106,13 @@ Public Class JobTests
         Assert.True(Form.cmdopen.Enabled)
         Using New TcpClient("127.0.0.1", Port)
         End Using
+        ' Without a folder pattern every subfolder is searched, but a system volume folder is not.
+        Dim root As String = Path.Combine(Path.GetTempPath(), "ShoutcastServer.Tests")
+        For Each folder As String In {"sub", "System Volume Information"}
+            Directory.CreateDirectory(Path.Combine(root, folder))
+            File.WriteAllText(Path.Combine(root, folder, "b.mp3"), "")
+        Next
+        Assert.Equal({Path.Combine(root, "sub", "b.mp3")}, GetAllFiles(root, Nothing, "*.mp3"))
     End Sub
 
     <Fact>
@@ -151,14 +158,23 @@ Public Class JobTests
     <Fact>
     Public Sub Connections_ShowsCountAndOneLinePerListener()
         StartOnLoopback()
-        Using first As TcpClient = Listen(), second As TcpClient = Listen()
-            ReadHeaders(first)
-            ReadHeaders(second)
-            WaitFor(Function() Form.lblConnections.Text = "Connections: 2", 5)
-            Assert.True(Form.lblConnections.Visible)
-            Assert.Equal("Connections: 2", Form.lblConnections.Text)
-            Assert.Matches("^127\.0\.0\.1   -   00:00:0\d\r\n127\.0\.0\.1   -   00:00:0\d$", Form.TxtConnects.Text)
-        End Using
+        ' The listeners connect first and then ask at the same moment, so that their handlers
+        ' claim slots and start the encoder together.
+        Dim clients() As TcpClient = Enumerable.Range(0, 8).Select(Function(n) New TcpClient("127.0.0.1", Port)).ToArray()
+        Dim request() As Byte = Text.Encoding.ASCII.GetBytes("GET /stream1 HTTP/1.1" & vbCrLf & vbCrLf)
+        For Each client As TcpClient In clients
+            client.GetStream().Write(request, 0, request.Length)
+        Next
+        For Each client As TcpClient In clients
+            ReadHeaders(client)
+        Next
+        WaitFor(Function() Form.lblConnections.Text = "Connections: 8", 5)
+        Assert.True(Form.lblConnections.Visible)
+        Assert.Equal("Connections: 8", Form.lblConnections.Text)
+        Assert.Matches("^(127\.0\.0\.1   -   00:00:0\d(\r\n|$)){8}$", Form.TxtConnects.Text)
+        For Each client As TcpClient In clients
+            client.Close()
+        Next
     End Sub
 
     <Fact>
