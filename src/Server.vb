@@ -135,7 +135,7 @@ Public Class Server
         Threading.Monitor.Exit(ArrConnections)
 
         ' Files are named "<countfiles>_Stream.mp3" in tmp_streams, for example "3_Stream.mp3".
-        SendFile = Application.StartupPath & "\tmp_streams\" & "" & countfiles.ToString() & "" & "_" & StreamName
+        SendFile = Application.StartupPath & "\tmp_streams\" & countfiles.ToString() & "_" & StreamName
         ' here is the main loop
 
         While DoStop = False
@@ -248,7 +248,7 @@ Public Class Server
 
                         End If
 
-                        SendFile = Application.StartupPath & "\tmp_streams\" & "" & countfiles.ToString() & "" & "_" & StreamName
+                        SendFile = Application.StartupPath & "\tmp_streams\" & countfiles.ToString() & "_" & StreamName
 
                     End If
                 Else
@@ -398,7 +398,7 @@ Public Class Server
                             ' spaces, and it must match the path clients build in
                             ' HandleConnection, so it takes the platform's directory separator.
                             ' --priority is known only to Windows builds of LAME.
-                            encCmd = "lame --silent " & If(Environment.OSVersion.Platform = PlatformID.Win32NT, "--priority 1 ", "") & "-S -b 128 - """ & (Application.StartupPath & "\tmp_streams\" & "" & countfiles.ToString() & "" & "_" & StreamName).Replace("\"c, IO.Path.DirectorySeparatorChar) & """" & "" 'setings go here
+                            encCmd = "lame --silent " & If(Environment.OSVersion.Platform = PlatformID.Win32NT, "--priority 1 ", "") & "-S -b 128 - """ & (Application.StartupPath & "\tmp_streams\" & countfiles.ToString() & "_" & StreamName).Replace("\"c, IO.Path.DirectorySeparatorChar) & """"
 
                             ' DECODE gives a channel that is only read through BASS_ChannelGetData
                             ' and never played. PRESCAN scans the whole file first.
@@ -430,8 +430,8 @@ Public Class Server
                                     If countfiles > 3 Then
                                         For ilp = 0 To countfiles - 3
                                             Try
-                                                If IO.File.Exists(Application.StartupPath & "\tmp_streams\" & "" & ilp.ToString() & "" & "_" & StreamName) Then
-                                                    IO.File.Delete(Application.StartupPath & "\tmp_streams\" & "" & ilp.ToString() & "" & "_" & StreamName)
+                                                If IO.File.Exists(Application.StartupPath & "\tmp_streams\" & ilp.ToString() & "_" & StreamName) Then
+                                                    IO.File.Delete(Application.StartupPath & "\tmp_streams\" & ilp.ToString() & "_" & StreamName)
                                                 End If
                                             Catch
                                             End Try
@@ -439,8 +439,8 @@ Public Class Server
                                     Else
 
                                         Try
-                                            If IO.File.Exists(Application.StartupPath & "\tmp_streams\" & "" & (countfiles + 3).ToString() & "" & "_" & StreamName) Then
-                                                IO.File.Delete(Application.StartupPath & "\tmp_streams\" & "" & (countfiles + 3).ToString() & "" & "_" & StreamName)
+                                            If IO.File.Exists(Application.StartupPath & "\tmp_streams\" & (countfiles + 3).ToString() & "_" & StreamName) Then
+                                                IO.File.Delete(Application.StartupPath & "\tmp_streams\" & (countfiles + 3).ToString() & "_" & StreamName)
                                             End If
                                         Catch
                                         End Try
