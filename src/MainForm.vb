@@ -57,8 +57,7 @@ Public Class MainForm
                     ' A missing folder, no matching files, or an error while listing all give the
                     ' same message and return False. An empty array has UBound -1.
                     Dim CurrentAudioFiles() As String = GetAllFiles(txtDir.Text, "*.*", "*.ogg;*.mp3", True, False)
-                    Dim intnumfiles2 As Integer = UBound(CurrentAudioFiles)
-                    If intnumfiles2 < 0 Then
+                    If UBound(CurrentAudioFiles) < 0 Then
                         MsgBox("No Audio Files Found")
                         Return False
                     End If
@@ -147,9 +146,8 @@ Public Class MainForm
             End Try
         Next filename
 
-        Dim f_bass_window As System.Windows.Forms.Form = Me
         Dim winId As Int32
-        winId = f_bass_window.Handle.ToInt32()
+        winId = Me.Handle.ToInt32()
 
         If Bass.BASS_Init(0, 44100, Bass.Bass_Device.BASS_DEVICE_NORMAL, winId, 0) <> Bass.BassBool.BassTrue Then
             MsgBox("Cannot initialize audio library")
@@ -189,12 +187,8 @@ Public Class MainForm
     End Sub
 
     Private Sub CmdStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CmdStart.Click
-        Dim adf As Boolean
-
-
         If Me.CmdStart.Text <> "Stop Server" Then
-            adf = StartServer()
-            If adf = True Then
+            If StartServer() Then
                 cmdopen.Enabled = True
                 Me.CmdStart.Text = "Stop Server"
             Else

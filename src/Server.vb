@@ -48,16 +48,12 @@ Public Class Server
     ''' streams the rotating MP3 files until the socket drops or DoStop is set.
     ''' </summary>
     Sub HandleConnection()
-        Dim iTotBytes As Long = 0
         Dim lStartPos As Long = 0
         Dim sGET As String
         Dim sHttpVersion As String
         Dim iStartPos As Integer = 0
-        Dim sRequest As String
 
         Dim OpenedFile As String = ""
-
-        Dim ibufferread As Long = 9999999999999
 
         ' This holds 1025 bytes, and only this one Receive is parsed, so the request line must
         ' arrive in it.
@@ -105,13 +101,10 @@ Public Class Server
         ArrConnections(myLocalTotCon).StartedTime = Now
         ArrConnections(myLocalTotCon).IPADD = CType(mySocket.RemoteEndPoint, Net.IPEndPoint).Address.ToString()
 
-        Dim SkippedInput As Boolean = False
-
         TotalConnections += 1
         NumConnections += 1
 
         Dim headersSent As Boolean = False
-        Dim totalFileSize As Long = 0
         Dim fl As IO.FileStream = Nothing
         Dim br As IO.BinaryReader = Nothing
 
@@ -149,7 +142,6 @@ Public Class Server
             Else
                 '  we found a file
                 ' check for new file 
-                Dim tm As IO.FileInfo = New IO.FileInfo(SendFile)
 
                 ' SendFile takes a new name for each track, so the file is opened again only when
                 ' the name differs from the open one, and reading then starts at byte 0.
@@ -168,10 +160,7 @@ Public Class Server
                     fl = New IO.FileStream(SendFile, IO.FileMode.Open, IO.FileAccess.ReadWrite, IO.FileShare.ReadWrite)
                     br = New IO.BinaryReader(fl)
 
-                    ibufferread = 0
                     lStartPos = 0
-
-                    tm = New IO.FileInfo(SendFile)
                 End If
 
                 ' While a track is still being encoded, data is sent only when the file is more
@@ -197,9 +186,7 @@ Public Class Server
 
                         ' reset the length to what we actualy read in
                         Dim tmpbuff(UBound(bSendData)) As Byte
-                        Dim res As Integer = -1
-
-                        res = 0
+                        Dim res As Integer
                         Dim offset As Integer = 0
                         ' Send may accept fewer bytes than given, so the remainder is copied and
                         ' sent again until the whole chunk is out.
@@ -346,9 +333,7 @@ Public Class Server
                 End Try
 
                 System.Threading.Thread.Sleep(10)
-                Dim st As Boolean = False
-                st = DoStop
-                If st = True Then
+                If DoStop = True Then
                     Try : Bass.BASS_Encode_Stop(EncStream) : Catch : End Try
                     Return False
                 End If
