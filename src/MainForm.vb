@@ -160,7 +160,7 @@ Public Class MainForm
             ArrConnections(i).NotConnected = 1
         Next
         For i = 0 To iph.AddressList.GetUpperBound(0)
-            Comboip.Items.Add(CType(iph.AddressList.GetValue(i), System.Net.IPAddress).ToString)
+            Comboip.Items.Add(iph.AddressList(i).ToString)
         Next
         ' Loopback is added after the host addresses, and index 0 selects the first host address.
         Comboip.Items.Add("127.0.0.1")
@@ -329,8 +329,8 @@ Public Class MainForm
     End Sub
 
     Private Sub TimerCleanup_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles TimerCleanup.Tick
-        For Each objThing As Object In Directory.GetFiles(Application.StartupPath & "\tmp_streams", "*.mp3")
-            Dim thisfile As New FileInfo(CStr(objThing))
+        For Each filename As String In Directory.GetFiles(Application.StartupPath & "\tmp_streams", "*.mp3")
+            Dim thisfile As New FileInfo(filename)
 
 
             ' Deletes stream files last written more than an hour ago. The timer runs every 600000
@@ -338,13 +338,13 @@ Public Class MainForm
             ' tick.
             If DateAdd(DateInterval.Hour, 1, thisfile.LastWriteTime) < Now() Then
                 Try
-                    File.Delete(CStr(objThing))
+                    File.Delete(filename)
                 Catch ex As Exception
                 End Try
 
             End If
 
-        Next objThing
+        Next filename
     End Sub
 
     Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)

@@ -58,7 +58,7 @@ Public Class Server
         ' This holds 1025 bytes, and only this one Receive is parsed, so the request line must
         ' arrive in it.
         Dim bReceive(1024) As Byte
-        Dim i As Integer = mySocket.Receive(bReceive, bReceive.Length, 0)
+        Dim i As Integer = mySocket.Receive(bReceive, bReceive.Length, SocketFlags.None)
 
         Dim sBuffer As String = System.Text.Encoding.ASCII.GetString(bReceive)
         ' The search starts at index 1. The version token needs 8 characters, such as "HTTP/1.1",
@@ -466,7 +466,7 @@ Public Class Server
         sBuffer = sBuffer & sHttpVersion & " 200" & vbCrLf
         sBuffer = sBuffer & "icy-notice1:<BR>This stream requires WinAmp or another compatible player<BR>" & vbCrLf
         sBuffer = sBuffer & "icy-notice2:VB.net ICY Server<BR>" & vbCrLf
-        sBuffer = sBuffer & "icy-name:" & _Name.ToString & vbCrLf
+        sBuffer = sBuffer & "icy-name:" & _Name & vbCrLf
         sBuffer = sBuffer & "icy-genre:Test" & vbCrLf
         sBuffer = sBuffer & "icy-url:http://localhost:8282" & vbCrLf
         sBuffer = sBuffer & "Content-Type:" & "audio/mpeg" & vbCrLf
@@ -497,7 +497,7 @@ Public Class Server
         Dim result As Integer
         If mySocket.Connected Then
             Try
-                result = mySocket.Send(bSendData, bSendData.Length, 0)
+                result = mySocket.Send(bSendData, bSendData.Length, SocketFlags.None)
             Catch
             End Try
         End If
