@@ -281,21 +281,21 @@ Public Class MainForm
 
         Dim intpos As Integer
         Dim i As Integer
-        Dim strFullPlaylist As String
+        Dim strConnectionList As String
         For i = 0 To UBound(ArrConnections)
             If ArrConnections(i).NotConnected = 0 Then
 
 
-                Dim NowTimeTicks As Long
+                Dim ElapsedSeconds As Long
                 Dim strnum As String
                 ' Whole seconds since the listener connected, turned into hh:mm:ss by adding them
                 ' to a midnight base date. For example, 3725 seconds gives 01:02:05. Days are
                 ' dropped, so 90000 seconds shows as 01:00:00.
-                NowTimeTicks = DateDiff(DateInterval.Second, ArrConnections(i).StartedTime, Now())
+                ElapsedSeconds = DateDiff(DateInterval.Second, ArrConnections(i).StartedTime, Now())
 
 
                 Dim basedate As Date = New Date(2000, 1, 1, 0, 0, 0)
-                Dim basedate2 As Date = DateAdd(DateInterval.Second, CDbl(NowTimeTicks), basedate)
+                Dim basedate2 As Date = DateAdd(DateInterval.Second, ElapsedSeconds, basedate)
 
                 strnum = Microsoft.VisualBasic.Right("00" & basedate2.Hour.ToString, 2) & ":" & _
                 Microsoft.VisualBasic.Right("00" & basedate2.Minute.ToString, 2) & ":" & _
@@ -304,15 +304,15 @@ Public Class MainForm
 
                 ' intpos counts the listed entries, so a line break goes only between entries,
                 ' never before the first.
-                If intpos > 0 Then strFullPlaylist = strFullPlaylist & vbNewLine
-                strFullPlaylist = strFullPlaylist & ArrConnections(i).IPADD & "   -   " & strnum
+                If intpos > 0 Then strConnectionList = strConnectionList & vbNewLine
+                strConnectionList = strConnectionList & ArrConnections(i).IPADD & "   -   " & strnum
                 intpos = intpos + 1
             End If
         Next
         ' Text is assigned only when it differs, so the box is not rewritten every 950 ms tick
         ' while nothing changes.
-        If strFullPlaylist <> Me.TxtConnects.Text Then
-            Me.TxtConnects.Text = strFullPlaylist
+        If strConnectionList <> Me.TxtConnects.Text Then
+            Me.TxtConnects.Text = strConnectionList
         End If
     End Sub
 

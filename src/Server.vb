@@ -94,8 +94,8 @@ Public Class Server
         ' Kept locally because the shared counters move as other clients connect. These values
         ' identify this client in CheckIsMaster and when its slot is released.
         Dim myLocalTotCon As Integer = TotalConnections
-        Dim myLocalTotConMutip As Integer = TotalConnectionsMultiplier
-        ArrConnections(myLocalTotCon).ConnectionNumberMultiplier = myLocalTotConMutip
+        Dim myLocalTotConMultiplier As Integer = TotalConnectionsMultiplier
+        ArrConnections(myLocalTotCon).ConnectionNumberMultiplier = myLocalTotConMultiplier
         ArrConnections(myLocalTotCon).ConnectionNumber = myLocalTotCon
         ArrConnections(myLocalTotCon).NotConnected = 0
         ArrConnections(myLocalTotCon).StartedTime = Now
@@ -217,7 +217,7 @@ Public Class Server
                     Else
                         ' Lame has finished encoding..
                         ' get another file :)
-                        If CheckIsMaster(myLocalTotConMutip, myLocalTotCon) Then
+                        If CheckIsMaster(myLocalTotConMultiplier, myLocalTotCon) Then
                             ' countfiles cycles from 0 to 6: at 6 it is set to -1 and then raised
                             ' to 0.
                             If countfiles > 5 Then
