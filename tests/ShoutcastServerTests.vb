@@ -1,11 +1,11 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' The jobs of the program, through MainForm, Server and Module1 as the program joins them. The
+''' What the program does, through MainForm, Server and Module1 as the program joins them. The
 ''' window is shown so that its Load runs. data/ holds a stereo .ogg (440 Hz, 8 s) and a mono .mp3,
 ''' and its subfolder sub/ a stereo .mp3 (880 Hz, 1.5 s).
 ''' </summary>
-Public Class JobTests
+Public Class ShoutcastServerTests
     Implements IDisposable
 
     Private ReadOnly Form As New MainForm
